@@ -19,6 +19,8 @@ Module Main
 
     Public Sub Main()
 
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
+
         Try
 
             Dim exporters As String = ""
