@@ -69,7 +69,6 @@ Module Main
 
             Dim conn As New Connection(ConnectionString) With {.Timeout = 0}
             SqlHandler = New Handler(CType(Log, Core.Diagnostics.Log.Log), conn) With {.RaiseError = True}
-            SqlHandler = New Handler(CType(Log, Core.Diagnostics.Log.Log), conn)
 
             ' A value like "a,b" runs profile a, then b. Keys are not trimmed, and a repeated key
             ' runs twice.

@@ -157,7 +157,7 @@ Public Class ProgramTests
         Assert.Equal(0, result.Code)
         Assert.Contains("Error creating Exporter; exporter key: nopath", result.Output)
         Assert.Contains("Exporter not configured; exporter key: missing", result.Output)
-        Assert.Contains("Error executing Exporter; exporter key: noview", result.Output)
+        Assert.Contains("Error executing Exporter; exporter key: noview; SqliteException", result.Output)
         Assert.Contains("Exporter executed; exporter key: gone; exported rows: 3", result.Output)
         Assert.False(File.Exists(Path.Combine(Home, "gone.csv")))
         Assert.Equal(Csv(Orders), File.ReadAllText(Path.Combine(Home, "a.csv")))

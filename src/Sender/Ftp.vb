@@ -17,10 +17,10 @@ Public Class Ftp
         End If
         ' Binary mode sends the bytes exactly as written, whatever the encoding.
         Dim fileContents() As Byte = IO.File.ReadAllBytes(fileToUpload)
-        Dim FstR As Stream = request.GetRequestStream()
-        FstR.Write(fileContents, 0, fileContents.Length)
-        FstR.Close()
-        FstR.Dispose()
+        Using FstR As Stream = request.GetRequestStream()
+            FstR.Write(fileContents, 0, fileContents.Length)
+            FstR.Close()
+        End Using
 
     End Sub
 
