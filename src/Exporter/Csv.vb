@@ -61,14 +61,14 @@ Public Class Csv
             End If
             For Each r As Data.DataRow In dt.Rows
                 sb.AppendLine(String.Join(Settings.Separator, r.ItemArray.Select(
-                    Function(rw)
+                    Function(value)
                         ' Values are trimmed and CRLF pairs removed; lone CR or LF stay. With
                         ' UseQuotes every value is quoted with quotes doubled; otherwise only
                         ' values holding the separator are quoted.
-                        Return If(Settings.UseQuotes, $"""{ rw.ToString().Trim().Replace(ChrW(13) & ChrW(10), "").Replace("""", """""") }""",
-                                  If(rw.ToString.Trim().Contains(Settings.Separator),
-                                     $"""{ rw.ToString().Trim().Replace(ChrW(13) & ChrW(10), "") }""",
-                                     rw.ToString().Trim().Replace(ChrW(13) & ChrW(10), "")))
+                        Return If(Settings.UseQuotes, $"""{ value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "").Replace("""", """""") }""",
+                                  If(value.ToString.Trim().Contains(Settings.Separator),
+                                     $"""{ value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "") }""",
+                                     value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "")))
                     End Function
                 )))
             Next

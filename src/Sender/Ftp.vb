@@ -17,9 +17,9 @@ Public Class Ftp
         End If
         ' Binary mode sends the bytes exactly as written, whatever the encoding.
         Dim fileContents() As Byte = IO.File.ReadAllBytes(fileToUpload)
-        Using FstR As Stream = request.GetRequestStream()
-            FstR.Write(fileContents, 0, fileContents.Length)
-            FstR.Close()
+        Using requestStream As Stream = request.GetRequestStream()
+            requestStream.Write(fileContents, 0, fileContents.Length)
+            requestStream.Close()
         End Using
 
     End Sub
