@@ -65,10 +65,10 @@ Public Class Csv
                         ' Values are trimmed and CRLF pairs removed; lone CR or LF stay. With
                         ' UseQuotes every value is quoted with quotes doubled; otherwise only
                         ' values holding the separator are quoted.
-                        Return If(Settings.UseQuotes, $"""{ value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "").Replace("""", """""") }""",
+                        Return If(Settings.UseQuotes, $"""{ value.ToString().Trim().Replace(vbCrLf, "").Replace("""", """""") }""",
                                   If(value.ToString.Trim().Contains(Settings.Separator),
-                                     $"""{ value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "") }""",
-                                     value.ToString().Trim().Replace(ChrW(13) & ChrW(10), "")))
+                                     $"""{ value.ToString().Trim().Replace(vbCrLf, "") }""",
+                                     value.ToString().Trim().Replace(vbCrLf, "")))
                     End Function
                 )))
             Next
