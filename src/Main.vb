@@ -68,7 +68,7 @@ Module Main
             If ConnectionString.Length = 0 Then Throw New ArgumentException("No connection string specified", "-c")
 
             Dim conn As New Connection(ConnectionString) With {.Timeout = 0}
-            SqlHandler = New Handler(CType(Log, Core.Diagnostics.Log.Log), conn) With {.RaiseError = True}
+            SqlHandler = New Handler(Log, conn) With {.RaiseError = True}
 
             ' A value like "a,b" runs profile a, then b. Keys are not trimmed, and a repeated key
             ' runs twice.
@@ -106,7 +106,7 @@ Module Main
                     ' others and the exit code stays 0.
                     proc.Execute()
 
-                    Dim elapsedTime As TimeSpan = TimeSpan.FromSeconds(Date.Now.Subtract(dt).TotalSeconds)
+                    Dim elapsedTime As TimeSpan = Date.Now.Subtract(dt)
                     Log.Information(New Message("Exporter executed").Append("exporter key", proc.Key).Append("exported rows", proc.Rows.ToString()).Append(elapsedTime))
 
                 Next
@@ -118,17 +118,17 @@ Module Main
         Catch ex As ArgumentException
 
             Log.Error(New Message("Argument exception!"), ex)
-            Environment.[Exit](2)
+            Environment.Exit(2)
 
         Catch ex As Data.SqlClient.SqlException
 
             Log.Error(New Message("SQL exception!"), ex)
-            Environment.[Exit](3)
+            Environment.Exit(3)
 
         Catch ex As Exception
 
             Log.Error(New Message("Unhandled exception!"), ex)
-            Environment.[Exit](1)
+            Environment.Exit(1)
 
         End Try
 
