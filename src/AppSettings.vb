@@ -93,7 +93,7 @@ Public Class AppSettings
         Me.App = New RootSettings(Handler)
         Me.App.Populate()
 
-        ' Deafult sample Csv export setting
+        ' Default sample Csv export setting
         If Me.App.Csv.Count = 0 Then
 
             ' Its empty ExportPath fails the Csv constructor, so running "keyname" only logs an
